@@ -95,7 +95,8 @@ Module Startup
     Private fMain As frmMain
 
     Public Sub Main()
-
+        If Environ("WRITEDRIVE") <> "" Then WRITEDRIVE = Environ("WRITEDRIVE")
+        If Environ("READDRIVE") <> "" Then READDRIVE = Environ("READDRIVE")
 
         Do While IsQUAVOVEXControlRunning()
             System.Threading.Thread.Sleep(1000)
@@ -141,7 +142,7 @@ Module Startup
 
         If sSourceFiles.GetLength(0) > 0 Then
             For iFiles = 0 To sSourceFiles.GetUpperBound(0)
-                sFileName = Microsoft.VisualBasic.Right(sSourceFiles(iFiles), Len(sSourceFiles(iFiles)) - Len(sSourcePath))
+                sFileName = System.IO.Path.GetFileName(sSourceFiles(iFiles))
 
                 'Special case - don't overwrite file named FENNERIO.EXE
                 'The copy is renamed slightly to avoid problem
