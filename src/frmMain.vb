@@ -51,6 +51,7 @@ Public Class frmMain
                     If STATUS = False Then
                         MsgBox("Reboot failed")
                     End If
+                    STATUS = CloseHandle(htoken)
                 End If
             End If
         End If
@@ -109,9 +110,6 @@ Public Class frmMain
         CopyFiles()
         MyBase.Refresh()
 
-        'Remove the UPDATE folder
-        System.IO.Directory.Delete(WRITEDRIVE & "UPDATE\", True)
-
         MyBase.Refresh()
 
         'Commit the read partition changes
@@ -120,13 +118,19 @@ Public Class frmMain
         hReadDevice = EwfMgrOpenProtected(uwstrProtect)
         If hReadDevice = INVALID_HANDLE_VALUE Then
             MsgBox("EwfMgrOpenProtected failed - make sure volume exists.")
+            End
         Else
             bStatus = EwfMgrCommit(hReadDevice)
             If bStatus = False Then
                 MsgBox("EwfMgrCommit failed")
-
+                bStatus = EwfMgrClose(hReadDevice)
+                End
             End If
             bStatus = EwfMgrClose(hReadDevice)
+
+            'Remove the UPDATE folder
+            System.IO.Directory.Delete(WRITEDRIVE & "UPDATE\", True)
+
             SetStatus("Update Complete - System will Reboot.")
             MyBase.Refresh()
             MsgBox("QUAVOVEX Software Update is complete.  The system will reboot to save all changes.", MsgBoxStyle.OkOnly, "Software Update Complete.")

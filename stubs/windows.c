@@ -1,8 +1,10 @@
 /* Stand-in for the Windows DLLs that FenneRio calls (Kernel32, Advapi32, User32, Shell32, ewfapi).
    Not Windows: it reboots nothing, starts nothing and commits nothing. Each call writes one line to
-   standard error with its arguments and what it returns, and returns what Windows returns on success.
+   standard error with its arguments and what it returns, and returns what Windows returns on success,
+   but for the EWF call named in the environment variable EWFFAIL (EwfMgrOpenProtected or EwfMgrCommit), which fails.
    Built into one shared library, linked under the names that Mono looks for (see Makefile). */
 #include <stdio.h>
+#include <stdlib.h>
 #include <string.h>
 
 #define TRUE 1
@@ -72,12 +74,17 @@ int ShellExecute(int hwnd, const char *operation, const char *file, const char *
 }
 
 /* ewfapi */
+static int fails(const char *call) {
+    const char *name = getenv("EWFFAIL");
+    return name != NULL && strcmp(name, call) == 0;
+}
+
 static const char *volume(int handle) {
     return handle > 0 && handle < MAX_HANDLES && volumes[handle][0] ? volumes[handle] : NULL;
 }
 
 int EwfMgrOpenProtected(const unsigned char *name) {
-    int handle = handles < MAX_HANDLES ? handles++ : -1, i;
+    int handle = handles < MAX_HANDLES && !fails("EwfMgrOpenProtected") ? handles++ : -1, i;
     char text[64];
     for (i = 0; i < 63 && (name[2 * i] || name[2 * i + 1]); i++)
         text[i] = name[2 * i + 1] ? '?' : (char)name[2 * i];
@@ -89,8 +96,9 @@ int EwfMgrOpenProtected(const unsigned char *name) {
 
 int EwfMgrCommit(int handle) {
     const char *name = volume(handle);
-    fprintf(stderr, "EwfMgrCommit(%d \"%s\") = %s\n", handle, name ? name : "", name ? "TRUE" : "FALSE");
-    return name != NULL;
+    int ok = name != NULL && !fails("EwfMgrCommit");
+    fprintf(stderr, "EwfMgrCommit(%d \"%s\") = %s\n", handle, name ? name : "", ok ? "TRUE" : "FALSE");
+    return ok;
 }
 
 int EwfMgrClose(int handle) {

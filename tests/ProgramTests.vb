@@ -17,7 +17,7 @@ Public Class ProgramTests
         IO.Directory.Delete(Temp, True)
     End Sub
 
-    Private Function Start() As Process
+    Private Function Start(Optional ByVal Failing As String = "") As Process
         Dim Info As New ProcessStartInfo("mono", IO.Path.Combine(Root, "src", "bin", "Debug", "net48", "FenneRio.exe"))
         Info.UseShellExecute = False
         Info.RedirectStandardError = True
@@ -25,6 +25,7 @@ Public Class ProgramTests
         Info.Environment("LD_LIBRARY_PATH") = IO.Path.Combine(Root, "stubs")
         Info.Environment("WRITEDRIVE") = IO.Path.Combine(Temp, "D") & "/"
         Info.Environment("READDRIVE") = IO.Path.Combine(Temp, "C") & "/"
+        Info.Environment("EWFFAIL") = Failing
         Dim Program As Process = Process.Start(Info)
         AddHandler Program.ErrorDataReceived, Sub(s, e)
                                                   If e.Data IsNot Nothing Then SyncLock Output : Output.Add(e.Data) : End SyncLock
@@ -43,6 +44,15 @@ Public Class ProgramTests
         Assert.True(Program.WaitForExit(Limit), "the program did not end")
         Program.WaitForExit()
         Assert.Equal(0, Program.ExitCode)
+    End Sub
+
+    ' Answers each message box until the program ends.
+    Private Sub Answers(ByVal Program As Process)
+        Dim Deadline As Date = Now.AddMilliseconds(Limit)
+        Do Until Program.WaitForExit(2000) OrElse Now > Deadline
+            Process.Start("xdotool", "key Return").WaitForExit()
+        Loop
+        Ends(Program)
     End Sub
 
     Private Const HandOver As String = "ShellExecute(0, ""open"", ""C:\nbsctl\nbsctl.exe"""
@@ -91,10 +101,7 @@ Public Class ProgramTests
         Loop
         Assert.True(Said("EwfMgrCommit(1 ""\\.\C:"") = TRUE") >= 0)
         Assert.Equal(-1, Said("ExitWindowsEx"))
-        Do Until Program.WaitForExit(2000) OrElse Now > Deadline
-            Process.Start("xdotool", "key Return").WaitForExit()
-        Loop
-        Ends(Program)
+        Answers(Program)
 
         Assert.True(Said("ExitWindowsEx(6, 0) = TRUE") > Said("EwfMgrCommit"))
         Assert.Equal("a", IO.File.ReadAllText(IO.Path.Combine(C, "a.txt")))
@@ -105,5 +112,17 @@ Public Class ProgramTests
         Assert.False(IO.File.Exists(IO.Path.Combine(C, "old.txt")))
         Assert.False(IO.File.Exists(IO.Path.Combine(C, "-old.txt")))
         Assert.False(IO.Directory.Exists(Update))
+    End Sub
+
+    <Theory>
+    <InlineData("EwfMgrOpenProtected")>
+    <InlineData("EwfMgrCommit")>
+    Public Sub FailedCommitKeepsTheUpdateAndDoesNotReboot(ByVal Failing As String)
+        Dim Update As String = IO.Path.Combine(Temp, "D", "UPDATE")
+        IO.Directory.CreateDirectory(IO.Path.Combine(Update, "DRIVE_C"))
+        Answers(Start(Failing))
+        Assert.True(Said(Failing) >= 0)
+        Assert.Equal(-1, Said("ExitWindowsEx"))
+        Assert.True(IO.Directory.Exists(Update))
     End Sub
 End Class
