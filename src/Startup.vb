@@ -135,7 +135,7 @@ Module Startup
         Dim iFolders As Integer
         Dim iCounter As Integer
         Dim sFileName As String
-        Dim bIsHiddenFile As Boolean
+        Dim bIsDeleteMarker As Boolean
 
         'Copy files from this directory to destination
         sSourceFiles = System.IO.Directory.GetFiles(sSourcePath)
@@ -156,9 +156,9 @@ Module Startup
                 End If
                 If Microsoft.VisualBasic.Left(sFileName, 1) = "-" Then
                     sFileName = Microsoft.VisualBasic.Right(sFileName, Len(sFileName) - 1)
-                    bIsHiddenFile = True
+                    bIsDeleteMarker = True
                 Else
-                    bIsHiddenFile = False
+                    bIsDeleteMarker = False
                 End If
 
                 'If file already exists on data partition, delete it.
@@ -166,7 +166,7 @@ Module Startup
                     System.IO.File.SetAttributes(sDestPath & sFileName, IO.FileAttributes.Normal)
                     System.IO.File.Delete(sDestPath & sFileName)
                 End If
-                If bIsHiddenFile = False Then
+                If bIsDeleteMarker = False Then
                     fMain.SetStatus("Copying file " & sDestPath & sFileName & ".")
                     FileCopy(sSourceFiles(iFiles), sDestPath & sFileName)
                 End If
