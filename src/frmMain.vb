@@ -20,7 +20,6 @@ Public Class frmMain
         Dim STATUS As Boolean
         Dim NewState As TOKEN_PRIVILEGES
         Dim TokenLuid As LUID
-        Dim PrevState As TOKEN_PRIVILEGES
         Dim htoken As Int32
 
         ProcHandle = GetCurrentProcess()
