@@ -108,8 +108,7 @@ Module Startup
             fMain = New frmMain
             fMain.ShowDialog()
         Else
-            Dim STATUS As Integer
-            STATUS = ShellExecute(0, "open", "C:\nbsctl\nbsctl.exe", "", "C:\nbsctl\", SW_SHOWNORMAL)
+            ShellExecute(0, "open", "C:\nbsctl\nbsctl.exe", "", "C:\nbsctl\", SW_SHOWNORMAL)
         End If
         End
     End Sub
